@@ -230,8 +230,11 @@ Module Main
                     g.CompositingMode = Drawing.Drawing2D.CompositingMode.SourceCopy
                     ' Every infoplane slot from 1 to 255 first gets a hex-number tile, and slot 0
                     ' stays empty. Slot i sits at column i Mod 18, row i \ 18.
+                    ' Each draw is clipped to its own slot: libgdiplus (Mono) otherwise clears the
+                    ' rest of the bitmap on a SourceCopy DrawImage.
                     For i = 1 To 255
                         Dim basetile As Bitmap = Abiathar.Main.HexComposite(2, i)
+                        g.SetClip(New Rectangle((i Mod 18) * 16, CInt(Math.Floor(i / 18) * 16), 16, 16))
                         g.DrawImage(basetile, (i Mod 18) * 16, CInt(Math.Floor(i / 18) * 16))
                     Next
                     Dim CurrentTile As Integer = 0
@@ -257,6 +260,7 @@ Module Main
                                 Next
                             End Using
                         End Using
+                        g.SetClip(New Rectangle((CurrentTile Mod 18) * 16, CInt(Math.Floor(CurrentTile / 18)) * 16, 16, 16))
                         g.FillRectangle(Brushes.Transparent, (CurrentTile Mod 18) * 16, CInt(Math.Floor(CurrentTile / 18)) * 16, 16, 16)
                         g.DrawImage(tilegraphics, (CurrentTile Mod 18) * 16, CInt(Math.Floor(CurrentTile / 18) * 16))
                     Next
@@ -285,7 +289,7 @@ Module Main
                         For xx As Integer = 1 To Galaxy.Width
                             Dim Tile As UInt16 = Orig.Tiles(xx - 1, yy - 1)
                             If Command.LevelsOnly = False Then
-                                Tile = (Tile \ 13 * 18) + (Tile Mod 13)
+                                Tile = ((Tile \ 13) * 18) + (Tile Mod 13)
                             End If
                             Galaxy.Foreground(xx - 1, yy - 1) = Tile
 
@@ -380,7 +384,7 @@ Module Main
                     If Command.LevelsOnly = True Then
                         Orig.Tiles(xx - 1, yy - 1) = Tile
                     Else
-                        Orig.Tiles(xx - 1, yy - 1) = Tile \ 18 * 13 + (Tile Mod 18)
+                        Orig.Tiles(xx - 1, yy - 1) = (Tile \ 18) * 13 + (Tile Mod 18)
                     End If
 
                     Dim Sprite As UInt16 = Galaxy.Infoplane(xx - 1, yy - 1)
