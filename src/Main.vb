@@ -16,7 +16,7 @@ Module Main
                 If My.Application.CommandLineArgs.Count = 1 AndAlso System.IO.File.Exists(My.Application.CommandLineArgs(0)) Then
                     ' A single existing file argument is treated as a saved config. It is
                     ' converted back by a child process running in /vort mode.
-                    Dim p As Process = Process.Start("Tharify.exe", "/vort /conf " & My.Application.CommandLineArgs(0))
+                    Dim p As Process = Process.Start("Tharify.exe", "/vort /conf """ & My.Application.CommandLineArgs(0) & """")
                     p.WaitForExit()
                     End
                 End If
@@ -138,6 +138,8 @@ Module Main
             End If
         Catch IOOR As IndexOutOfRangeException
             SpewHelp()
+        Catch AOOR As ArgumentOutOfRangeException
+            SpewHelp()
         Catch App As Exception
             Console.WriteLine(App.GetType().Name & ": " & App.Message)
             Console.WriteLine(App.StackTrace)
@@ -182,7 +184,7 @@ Module Main
         cfg.GraphicsFiles = New AbiatharFileConfig.GraphFileConfig With {.UseBitmap = True, .UnmaskedBmp = "T" & UCase(VortLevelExt) & "BACK.BMP", .MaskedBmp = "T" & UCase(VortLevelExt) & "FORE.BMP", .InfoplaneBmp = "T" & UCase(VortLevelExt) & "INFO.BMP"}
         ' The foreground tile count is given in 18-wide rows, so it covers the padded columns as
         ' well.
-        If Graphics IsNot Nothing Then cfg.EgaSettings = New AbiatharFileConfig.GraphSettings With {.BackTileCount = 2, .ForeTileCount = ((Graphics.Tiles.Count / 13) * 18)}
+        If Graphics IsNot Nothing Then cfg.EgaSettings = New AbiatharFileConfig.GraphSettings With {.BackTileCount = 2, .ForeTileCount = ((Graphics.Tiles.Count \ 13) * 18)}
         cfg.MapEdgeTile = 144
 
         If Command.LevelsOnly = False Then
@@ -349,7 +351,7 @@ Module Main
 
             Console.Write("Launch Abiathar (Y/N)? ")
             If Console.ReadKey(True).Key = ConsoleKey.Y Then
-                Process.Start("Abiathar.exe", Command.AdepsFile)
+                Process.Start("Abiathar.exe", """" & Command.AdepsFile & """")
             End If
             End
         End If
@@ -389,9 +391,9 @@ Module Main
 
                     Dim Sprite As UInt16 = Galaxy.Infoplane(xx - 1, yy - 1)
                     ' This inverts the relocation done in Tharify: the high byte is absolute X and
-                    ' the low byte is absolute Y. Cells whose background tile is 1 keep their
-                    ' infoplane value as it stands.
-                    If (Command.LevelsOnly = False AndAlso Sprite >= &H100) And
+                    ' the low byte is absolute Y. Level 80 and cells whose background tile is 1 keep
+                    ' their infoplane value as it stands.
+                    If (Command.LevelsOnly = False AndAlso Level.Key <> 80 AndAlso Sprite >= &H100) And
                        Galaxy.Background(xx - 1, yy - 1) <> 1 Then
                         Dim SpriteX As UInt16 = Sprite >> 8
                         Dim SpriteY As Integer = Sprite Mod 256

@@ -54,6 +54,10 @@ Public Class TharifyTests
     <Fact>
     Public Sub VortWritesTheLevelsBack()
         Dim Folder As String = GameFolder()
+        ' A raw world map value whose two bytes fall inside the map must also come back as it was.
+        Dim World As VortLevel = VortLevel.FromFile(Path.Combine(Folder, "LEVEL80.CK1"))
+        World.Sprites(0, 0) = &H102
+        World.ToFile(Path.Combine(Folder, "LEVEL80.CK1"), True)
         Run(Folder, "/thar /ext CK1 /adeps K1.ABA")
         Dim Originals = {"LEVEL01.CK1", "LEVEL80.CK1"}.ToDictionary(Function(Name) Name, Function(Name) VortLevel.FromFile(Path.Combine(Folder, Name)))
         For Each Name In Originals.Keys
@@ -70,12 +74,12 @@ Public Class TharifyTests
     <Fact>
     Public Sub SavedConfigRunsBothWays()
         Dim Folder As String = GameFolder()
-        Run(Folder, "/thar /ext CK1 /adeps K1.ABA /saveconf k1.cfg")
+        Run(Folder, "/thar /ext CK1 /adeps K1.ABA /saveconf ""k 1.cfg""")
         File.Delete(Path.Combine(Folder, "GAMEMAPS.CK1"))
-        Run(Folder, "/thar /conf k1.cfg")
+        Run(Folder, "/thar /conf ""k 1.cfg""")
         Assert.True(File.Exists(Path.Combine(Folder, "GAMEMAPS.CK1")))
         File.Delete(Path.Combine(Folder, "LEVEL01.CK1"))
-        Run(Folder, "k1.cfg")
+        Run(Folder, """k 1.cfg""")
         Assert.True(File.Exists(Path.Combine(Folder, "LEVEL01.CK1")))
     End Sub
 
