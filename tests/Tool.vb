@@ -57,7 +57,7 @@ Module Tool
     ''' and (1, 1); &amp;H02FE at (3, 2), offsets (-2, +2) that point to (1, 4); &amp;H0505 at
     ''' (5, 4), which points outside.
     ''' </summary>
-    Function WriteLevel(Folder As String, Name As String) As VortLevel
+    Sub WriteLevel(Folder As String, Name As String)
         Dim Level As New VortLevel(6, 5)
         For y = 0 To 4
             For x = 0 To 5
@@ -69,8 +69,7 @@ Module Tool
         Level.Sprites(3, 2) = &H2FE
         Level.Sprites(5, 4) = &H505
         Level.ToFile(Path.Combine(Folder, Name), True)
-        Return Level
-    End Function
+    End Sub
 
     ''' <summary>The EGA files and LEVEL01 and LEVEL80 for extension CK1.</summary>
     Function GameFolder() As String
