@@ -1,10 +1,7 @@
 Imports System.IO
-Imports System.Drawing.Imaging
 Imports FMod
 Imports Abiathar
 Imports Abiathar.Core
-Imports Tharify.TharifyConfig
-Imports System.Runtime.InteropServices
 
 Module Main
 
