@@ -162,15 +162,15 @@ Module Main
     ''' pair. Unless in levels-only mode, it also writes tile bitmaps and an ADEPS project file. In
     ''' levels-only mode, tile numbers and sprite values are copied unchanged.
     ''' </summary>
-    Public Sub Tharify(Command As TharifyConfig)
-        Dim VortLevelExt As String = Command.LevelExt
+    Public Sub Tharify(Settings As TharifyConfig)
+        Dim VortLevelExt As String = Settings.LevelExt
 
         Dim Levels As GalaxyLevels
         Dim Graphics As VortGraphics = Nothing
 
-        If Command.LevelsOnly = False Then
+        If Settings.LevelsOnly = False Then
             Console.Write("Extracting Vorticons graphics... ")
-            Graphics = VortGraphics.FromFiles(Command.EgaHead, Command.EgaLatch, Command.EgaSprit)
+            Graphics = VortGraphics.FromFiles(Settings.EgaHead, Settings.EgaLatch, Settings.EgaSprit)
             Console.WriteLine("OK.")
         End If
 
@@ -184,7 +184,7 @@ Module Main
         If Graphics IsNot Nothing Then cfg.EgaSettings = New AbiatharFileConfig.GraphSettings With {.BackTileCount = 2, .ForeTileCount = ((Graphics.Tiles.Count \ 13) * 18)}
         cfg.MapEdgeTile = 144
 
-        If Command.LevelsOnly = False Then
+        If Settings.LevelsOnly = False Then
             Console.Write("Assembling background tileset... ")
             ' The background tileset holds only two real tiles: Vorticons tile 0 and the NotALink
             ' image. The rest of the 18-tile row is black.
@@ -287,7 +287,7 @@ Module Main
                     For yy As Integer = 1 To Galaxy.Height
                         For xx As Integer = 1 To Galaxy.Width
                             Dim Tile As UInt16 = Orig.Tiles(xx - 1, yy - 1)
-                            If Command.LevelsOnly = False Then
+                            If Settings.LevelsOnly = False Then
                                 Tile = ((Tile \ 13) * 18) + (Tile Mod 13)
                             End If
                             Galaxy.Foreground(xx - 1, yy - 1) = Tile
@@ -297,7 +297,7 @@ Module Main
                             ' offsets from its own tile: the low byte is X and the high byte is Y.
                             ' It is rewritten as an absolute position, X*256+Y. Level 80 and
                             ' levels-only mode keep their raw values.
-                            If (Command.LevelsOnly = False AndAlso LevelNum <> 80) And
+                            If (Settings.LevelsOnly = False AndAlso LevelNum <> 80) And
                                Sprite >= 32 And Sprite <> 255 Then
                                 Dim SpriteX As Integer = Sprite Mod 256
                                 Dim SpriteY As Integer = Sprite >> 8
@@ -335,9 +335,9 @@ Module Main
             Levels.ToFiles(cfg.MapFiles.GameMaps, cfg.MapFiles.MapHead, True, True)
             Console.WriteLine("OK.")
 
-        If Command.LevelsOnly = False Then
+        If Settings.LevelsOnly = False Then
             Console.Write("Saving ADEPS compound... ")
-            Using output As New StreamWriter(Command.AdepsFile)
+            Using output As New StreamWriter(Settings.AdepsFile)
                 output.WriteLine("VERSION v2.3.2")
                 output.WriteLine("Core")
                 cfg.Save(output)
@@ -348,7 +348,7 @@ Module Main
 
             Console.Write("Launch Abiathar (Y/N)? ")
             If Console.ReadKey(True).Key = ConsoleKey.Y Then
-                Process.Start("Abiathar.exe", """" & Command.AdepsFile & """")
+                Process.Start("Abiathar.exe", """" & Settings.AdepsFile & """")
             End If
             End
         End If
@@ -358,10 +358,10 @@ Module Main
     ''' Reads the ADEPS project and its Galaxy maps, then writes one Vorticons level file per map
     ''' into the current directory.
     ''' </summary>
-    Public Sub Detharify(Command As TharifyConfig)
+    Public Sub Detharify(Settings As TharifyConfig)
         Console.Write("Opening ADEPS compound... ")
         Dim Config As New AbiatharFileConfig()
-        Using input As New StreamReader(Command.AdepsFile)
+        Using input As New StreamReader(Settings.AdepsFile)
             ' These skip the "VERSION" and "Core" lines that Tharify writes before the config
             ' block.
             input.ReadLine()
@@ -380,7 +380,7 @@ Module Main
             For yy As Integer = 1 To Galaxy.Height
                 For xx As Integer = 1 To Galaxy.Width
                     Dim Tile As UInt16 = Galaxy.Foreground(xx - 1, yy - 1)
-                    If Command.LevelsOnly = True Then
+                    If Settings.LevelsOnly = True Then
                         Orig.Tiles(xx - 1, yy - 1) = Tile
                     Else
                         Orig.Tiles(xx - 1, yy - 1) = (Tile \ 18) * 13 + (Tile Mod 18)
@@ -390,7 +390,7 @@ Module Main
                     ' This inverts the relocation done in Tharify: the high byte is absolute X and
                     ' the low byte is absolute Y. Level 80 and cells whose background tile is 1 keep
                     ' their infoplane value as it stands.
-                    If (Command.LevelsOnly = False AndAlso Level.Key <> 80 AndAlso Sprite >= &H100) And
+                    If (Settings.LevelsOnly = False AndAlso Level.Key <> 80 AndAlso Sprite >= &H100) And
                        Galaxy.Background(xx - 1, yy - 1) <> 1 Then
                         Dim SpriteX As UInt16 = Sprite >> 8
                         Dim SpriteY As Integer = Sprite Mod 256
@@ -408,7 +408,7 @@ Module Main
 
             Console.Write("Saving Vorticons level " & Level.Key & "... ")
             ' Keys below 10 are zero-padded back to two digits, so level 7 is saved as LEVEL07.
-            Orig.ToFile("LEVEL" & IIf(Level.Key >= 10, CStr(Level.Key), "0" & Level.Key) & "." & Command.LevelExt, True)
+            Orig.ToFile("LEVEL" & IIf(Level.Key >= 10, CStr(Level.Key), "0" & Level.Key) & "." & Settings.LevelExt, True)
             Console.WriteLine("OK.")
         Next
 
