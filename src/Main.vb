@@ -137,9 +137,9 @@ Module Main
             SpewHelp()
         Catch AOOR As ArgumentOutOfRangeException
             SpewHelp()
-        Catch App As Exception
-            Console.WriteLine(App.GetType().Name & ": " & App.Message)
-            Console.WriteLine(App.StackTrace)
+        Catch Ex As Exception
+            Console.WriteLine(Ex.GetType().Name & ": " & Ex.Message)
+            Console.WriteLine(Ex.StackTrace)
             Console.ReadKey(True)
         End Try
     End Sub
@@ -275,14 +275,14 @@ Module Main
 
             Levels = New GalaxyLevels()
 
-            For Each File1 As FileInfo In New DirectoryInfo(CurDir).GetFiles
+            For Each LevelFile As FileInfo In New DirectoryInfo(CurDir).GetFiles
                 ' The file name must be exactly "LEVEL", two characters and the extension.
                 ' Characters 5 and 6 give the level number, so LEVEL07.CK1 becomes key 7.
-                If File1.Name Like "LEVEL##." & VortLevelExt Then
-                    Console.Write("Converting " & File1.Name & "... ")
-                    Dim LevelNum As Integer = CInt(File1.Name.Substring(5, 2))
+                If LevelFile.Name Like "LEVEL##." & VortLevelExt Then
+                    Console.Write("Converting " & LevelFile.Name & "... ")
+                    Dim LevelNum As Integer = CInt(LevelFile.Name.Substring(5, 2))
 
-                    Dim Orig = VortLevel.FromFile(File1.Name)
+                    Dim Orig = VortLevel.FromFile(LevelFile.Name)
                     Dim Galaxy = New GalaxyLevel(Orig.Width, Orig.Height)
                     For yy As Integer = 1 To Galaxy.Height
                         For xx As Integer = 1 To Galaxy.Width
