@@ -233,8 +233,8 @@ Module Main
                     ' rest of the bitmap on a SourceCopy DrawImage.
                     For i = 1 To 255
                         Dim basetile As Bitmap = Abiathar.Main.HexComposite(2, i)
-                        g.SetClip(New Rectangle((i Mod 18) * 16, CInt(Math.Floor(i / 18) * 16), 16, 16))
-                        g.DrawImage(basetile, (i Mod 18) * 16, CInt(Math.Floor(i / 18) * 16))
+                        g.SetClip(New Rectangle((i Mod 18) * 16, (i \ 18) * 16, 16, 16))
+                        g.DrawImage(basetile, (i Mod 18) * 16, (i \ 18) * 16)
                     Next
                     Dim CurrentTile As Integer = 0
                     ' Each resource line is a name, a sprite key, then optional line specs. The
@@ -259,9 +259,9 @@ Module Main
                                 Next
                             End Using
                         End Using
-                        g.SetClip(New Rectangle((CurrentTile Mod 18) * 16, CInt(Math.Floor(CurrentTile / 18)) * 16, 16, 16))
-                        g.FillRectangle(Brushes.Transparent, (CurrentTile Mod 18) * 16, CInt(Math.Floor(CurrentTile / 18)) * 16, 16, 16)
-                        g.DrawImage(tilegraphics, (CurrentTile Mod 18) * 16, CInt(Math.Floor(CurrentTile / 18) * 16))
+                        g.SetClip(New Rectangle((CurrentTile Mod 18) * 16, (CurrentTile \ 18) * 16, 16, 16))
+                        g.FillRectangle(Brushes.Transparent, (CurrentTile Mod 18) * 16, (CurrentTile \ 18) * 16, 16, 16)
+                        g.DrawImage(tilegraphics, (CurrentTile Mod 18) * 16, (CurrentTile \ 18) * 16)
                     Next
                 End Using
                 InfoPlaneBmp.Save(cfg.GraphicsFiles.InfoplaneBmp)
