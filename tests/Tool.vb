@@ -59,9 +59,9 @@ Module Tool
     ''' </summary>
     Sub WriteLevel(Folder As String, Name As String)
         Dim Level As New VortLevel(6, 5)
-        For y = 0 To 4
-            For x = 0 To 5
-                Level.Tiles(x, y) = x + 6 * y
+        For y = 0 To Level.Height - 1
+            For x = 0 To Level.Width - 1
+                Level.Tiles(x, y) = x + Level.Width * y
             Next
         Next
         Level.Sprites(0, 1) = 1
